@@ -179,9 +179,9 @@ Partial Public Class DxCabinetRenderer : Implements IDisposable
         Return New SharpDX.Vector3(x, y, z)
     End Function
 
-    Public Property LogInfoConsumer As Action(Of String)
-    Public Property LogErrorConsumer As Action(Of String)
-    Public Property ErrorHandler As Action(Of Exception)
+    Public LogInfoConsumer As Action(Of String)
+    Public LogErrorConsumer As Action(Of String)
+    Public ErrorHandler As Action(Of Exception)
 
     ''' <summary>
     ''' Prefixes the local time; does nothing when no consumer is set.
