@@ -165,6 +165,7 @@ Public Class ObjectRendererDx
         If isLeftButton Then isLeftDragging = True Else isRightDragging = True
         lastMouseX = x
         lastMouseY = y
+        isMoveFromEntryPending = False
     End Sub
 
     Public Sub OnMouseUp(ByVal isLeftButton As Boolean, ByVal x As Integer, ByVal y As Integer)
