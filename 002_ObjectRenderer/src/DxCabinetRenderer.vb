@@ -554,7 +554,7 @@ Partial Public Class DxCabinetRenderer : Implements IDisposable
         If (materialIndex = materialIndexDefault) Then Return
         isInvalidatedVal = True
 
-        For Each usingModel In modelsList
+        For Each usingModel In GetModels()
             If (usingModel.MaterialIndex <> materialIndex) Then Continue For
             usingModel.MaterialIndex = materialIndexDefault
         Next
