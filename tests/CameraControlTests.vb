@@ -121,6 +121,8 @@ Public Class CameraControlTests
             RunIdlePasses(2)
             Assert.Equal(afterRelease, renderer.WorldToViewTransform)
 
+            Dim isInputKey = GetType(Control).GetMethod("IsInputKey", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+            Assert.True(CBool(isInputKey.Invoke(control, {Keys.Right})))
             Raise(control, "OnKeyDown", New KeyEventArgs(Keys.Right))
             RunIdlePasses(2)
             Assert.True(CameraPosition(renderer).X > 0)

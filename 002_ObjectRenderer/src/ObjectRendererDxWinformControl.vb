@@ -149,6 +149,16 @@ Public Class ObjectRendererDxWinformControl
         End Sub
     End Class
 
+    ''' <summary>
+    ''' The arrow keys move the camera, so they reach KeyDown instead of moving the focus.
+    ''' </summary>
+    Protected Overrides Function IsInputKey(ByVal keyData As Keys) As Boolean
+        Select Case keyData
+            Case Keys.Left, Keys.Up, Keys.Right, Keys.Down : Return True
+            Case Else : Return MyBase.IsInputKey(keyData)
+        End Select
+    End Function
+
     Private Sub HandleKeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
         ' KeyInterop turns the Windows Forms virtual-key code into a WPF Key for the renderer.
         objRenderBase.OnKeyDown(System.Windows.Input.KeyInterop.KeyFromVirtualKey(e.KeyValue))
