@@ -107,6 +107,19 @@ Namespace SharpDX.Direct3D11
         End Sub
     End Class
 
+    ''' <summary>
+    ''' A state or query, which keeps the description it was made from.
+    ''' </summary>
+    Public MustInherit Class DescribedDeviceChild(Of TDescription)
+        Inherits DeviceChild
+
+        Public ReadOnly Property Description As TDescription
+
+        Protected Sub New(ByVal description As TDescription)
+            Me.Description = description
+        End Sub
+    End Class
+
     Public Class Device
         Implements IDisposable
 
@@ -344,12 +357,10 @@ Namespace SharpDX.Direct3D11
     End Structure
 
     Public Class DepthStencilState
-        Inherits DeviceChild
-
-        Public ReadOnly Property Description As DepthStencilStateDescription
+        Inherits DescribedDeviceChild(Of DepthStencilStateDescription)
 
         Public Sub New(ByVal device As Device, ByVal description As DepthStencilStateDescription)
-            Me.Description = description
+            MyBase.New(description)
         End Sub
     End Class
 
@@ -366,12 +377,10 @@ Namespace SharpDX.Direct3D11
     End Structure
 
     Public Class RasterizerState
-        Inherits DeviceChild
-
-        Public ReadOnly Property Description As RasterizerStateDescription
+        Inherits DescribedDeviceChild(Of RasterizerStateDescription)
 
         Public Sub New(ByVal device As Device, ByVal description As RasterizerStateDescription)
-            Me.Description = description
+            MyBase.New(description)
         End Sub
     End Class
 
@@ -397,12 +406,10 @@ Namespace SharpDX.Direct3D11
     End Structure
 
     Public Class BlendState
-        Inherits DeviceChild
-
-        Public ReadOnly Property Description As BlendStateDescription
+        Inherits DescribedDeviceChild(Of BlendStateDescription)
 
         Public Sub New(ByVal device As Device, ByVal description As BlendStateDescription)
-            Me.Description = description
+            MyBase.New(description)
         End Sub
     End Class
 
@@ -418,12 +425,10 @@ Namespace SharpDX.Direct3D11
     End Structure
 
     Public Class SamplerState
-        Inherits DeviceChild
-
-        Public ReadOnly Property Description As SamplerStateDescription
+        Inherits DescribedDeviceChild(Of SamplerStateDescription)
 
         Public Sub New(ByVal device As Device, ByVal description As SamplerStateDescription)
-            Me.Description = description
+            MyBase.New(description)
         End Sub
     End Class
 
@@ -433,12 +438,10 @@ Namespace SharpDX.Direct3D11
     End Structure
 
     Public Class Query
-        Inherits DeviceChild
-
-        Public ReadOnly Property Description As QueryDescription
+        Inherits DescribedDeviceChild(Of QueryDescription)
 
         Public Sub New(ByVal device As Device, ByVal description As QueryDescription)
-            Me.Description = description
+            MyBase.New(description)
         End Sub
     End Class
 
