@@ -129,6 +129,20 @@ Public Class CameraControlTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Passes that follow each other at once are still flipped a forty-fifth of a second apart.
+    ''' </summary>
+    <Fact>
+    Public Sub IdlePassesArePacedAtFortyFiveASecond()
+        Using form = New MainForm()
+            form.Show()
+            RunIdlePasses(1)
+            Dim clock = Stopwatch.StartNew()
+            RunIdlePasses(8)
+            Assert.True(clock.Elapsed.TotalSeconds >= 7.0 / 45.0, clock.Elapsed.ToString())
+        End Using
+    End Sub
+
     <Fact>
     Public Sub LosingFocusEndsHeldKeysAndDrags()
         Using form = New MainForm()

@@ -110,6 +110,29 @@ Public Class WinUtilsTests
         Assert.Equal("kept", File.ReadAllText(Path.Combine(target, "kept.txt")))
     End Sub
 
+    ''' <summary>
+    ''' Kill leaves hidden files alone, and a dot file is hidden under Mono, so the delete fails;
+    ''' the user dismisses the error and answers No to the retry.
+    ''' </summary>
+    <Fact>
+    Public Sub DecliningToRetryAFailedDeleteReturnsAndKeepsTheFile()
+        Dim hidden = Path.Combine(folder, ".hidden")
+        File.WriteAllText(hidden, "kept")
+        Dim worker = New Thread(Sub()
+                                    Using answer = New Windows.Forms.Timer() With {.Interval = 100, .Enabled = True}
+                                        AddHandler answer.Tick, Sub()
+                                                                    For Each box In Application.OpenForms.OfType(Of Form)().ToArray()
+                                                                        box.Controls.OfType(Of Button)().FirstOrDefault(Function(b) b.Text = "OK" OrElse b.Text = "No")?.PerformClick()
+                                                                    Next
+                                                                End Sub
+                                        WinUtils.DeleteFileSynchronously(hidden)
+                                    End Using
+                                End Sub) With {.IsBackground = True}
+        worker.Start()
+        Assert.True(worker.Join(10000))
+        Assert.Equal("kept", File.ReadAllText(hidden))
+    End Sub
+
     <Fact>
     Public Sub DeletingAMissingPathIsNoError()
         WinUtils.DeleteFileSynchronously(Path.Combine(folder, "missing.txt"))

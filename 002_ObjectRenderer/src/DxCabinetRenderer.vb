@@ -237,13 +237,16 @@ Partial Public Class DxCabinetRenderer : Implements IDisposable
 
 
     ''' <summary>
-    ''' Creates and releases a DXGI factory on every read and describes only the first adapter.
+    ''' Creates and releases a DXGI factory and its first adapter on every read, and describes only
+    ''' that adapter.
     ''' </summary>
     Public ReadOnly Property AdapterDescription As String
         Get
             Dim factory As SharpDX.DXGI.Factory1 = New SharpDX.DXGI.Factory1()
             Try
-                Return factory.Adapters1(0).Description1.Description
+                Using adapter As SharpDX.DXGI.Adapter1 = factory.GetAdapter1(0)
+                    Return adapter.Description1.Description
+                End Using
             Finally
                 DisposeAndNullify(factory)
             End Try
@@ -950,6 +953,8 @@ Partial Public Class DxCabinetRenderer : Implements IDisposable
                 RenderQuery = Nothing
             End If
         Catch ex As Exception
+            ' A query whose wait failed is released too, before the next Render replaces it.
+            DisposeAndNullify(RenderQuery)
             HandleError(ex)
         End Try
     End Sub

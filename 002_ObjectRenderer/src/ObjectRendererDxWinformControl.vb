@@ -209,11 +209,11 @@ Public Class ObjectRendererDxWinformControl
         ' Control.MouseButtons reads the live button state, not the state from the last event.
         If IsMouseLeftDown And Not Control.MouseButtons.HasFlag(MouseButtons.Left) Then
             IsMouseLeftDown = False
-            objRenderBase.OnMouseUp(True, MousePosition.X, MousePosition.Y)
+            objRenderBase.OnMouseUp(True, PointToClient(MousePosition).X, PointToClient(MousePosition).Y)
         End If
         If IsMouseRightDown And Not Control.MouseButtons.HasFlag(MouseButtons.Right) Then
             IsMouseRightDown = False
-            objRenderBase.OnMouseUp(False, MousePosition.X, MousePosition.Y)
+            objRenderBase.OnMouseUp(False, PointToClient(MousePosition).X, PointToClient(MousePosition).Y)
         End If
 
         objRenderBase.OnMouseEnter(IsMouseLeftDown, IsMouseRightDown)

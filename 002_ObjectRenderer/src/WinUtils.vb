@@ -66,7 +66,7 @@ Public Module WinUtils
             process.WaitForExit()
         Catch ex As Exception
             If (process IsNot Nothing) Then process.Close()
-            Dim ErrorMsg As String = "Process generated for command '" + Command() + "' in working dir '" + workingDirectory + "' threw exception!" + Environment.NewLine
+            Dim ErrorMsg As String = "Process generated for command '" + process?.StartInfo.Arguments + "' in working dir '" + workingDirectory + "' threw exception!" + Environment.NewLine
             ErrorMsg = ErrorMsg & "Output Stream:" & Environment.NewLine & outputBuilder.ToString()
             ErrorMsg = ErrorMsg & "Error Stream:" & Environment.NewLine & errorBuilder.ToString()
             onCompletion()
@@ -97,22 +97,24 @@ Public Module WinUtils
     End Sub
 
     ''' <summary>
-    ''' Returns only once the file no longer exists.
+    ''' Returns once the file no longer exists, or at once when the user declines to retry a
+    ''' failed delete.
     ''' </summary>
     Public Sub DeleteFileSynchronously(ByVal filePath As String)
         If IO.File.Exists(filePath) Then
-            SafeDeleteFile(filePath)
+            If Not SafeDeleteFile(filePath) Then Return
             While IO.File.Exists(filePath)
             End While
         End If
     End Sub
 
     ''' <summary>
-    ''' Returns only once the directory, with all its contents, no longer exists.
+    ''' Returns once the directory, with all its contents, no longer exists, or at once when the
+    ''' user declines to retry a failed delete.
     ''' </summary>
     Public Sub DeleteDirectorySynchronously(ByVal dirPath As String)
         If IO.Directory.Exists(dirPath) Then
-            SafeDeleteDirectory(dirPath)
+            If Not SafeDeleteDirectory(dirPath) Then Return
             While IO.Directory.Exists(dirPath)
             End While
         End If
@@ -121,6 +123,7 @@ Public Module WinUtils
     Private Function SafeDeleteFile(ByVal Filename As String) As Boolean
         If Not IO.File.Exists(Filename) Then Return True
         Dim retry As Boolean = False
+        Dim ret As Boolean = False
         ' The loop ends once retry is True, either after a successful delete or when the user
         ' answers No.
         While Not retry
@@ -128,6 +131,7 @@ Public Module WinUtils
                 ' Only IOException and UnauthorizedAccessException lead to a retry prompt. Any
                 ' other exception propagates.
                 Kill(Filename)
+                ret = True
                 retry = True
             Catch ex As IO.IOException
                 HandleIOException(ex, "Error deleting", Filename)
@@ -143,18 +147,20 @@ Public Module WinUtils
                 End If
             End Try
         End While
-        ' The result is always True, even after the user declines a retry.
-        Return True
+        ' The result is False only when the last attempt failed and the user answered No.
+        Return ret
     End Function
 
     Private Function SafeDeleteDirectory(ByVal Dirname As String) As Boolean
         If Not IO.Directory.Exists(Dirname) Then Return True
         Dim retry As Boolean = False
+        Dim ret As Boolean = False
         While Not retry
             Try
                 ' DeleteAllContents removes files and subdirectories as well. The retry handling
                 ' matches SafeDeleteFile.
                 My.Computer.FileSystem.DeleteDirectory(Dirname, FileIO.DeleteDirectoryOption.DeleteAllContents)
+                ret = True
                 retry = True
             Catch ex As IO.IOException
                 HandleIOException(ex, "Error deleting directory", Dirname)
@@ -170,7 +176,7 @@ Public Module WinUtils
                 End If
             End Try
         End While
-        Return True
+        Return ret
     End Function
 
 

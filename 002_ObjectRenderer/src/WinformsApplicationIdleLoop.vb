@@ -23,6 +23,8 @@ Friend Module WinformsApplicationIdleLoop
     Private IsListeningToAppIdle As Boolean = False
 
     Private LastRenderTicks As Long = 0
+    ' Flips are due one period apart, whatever time passes between the passes.
+    Private NextFlipTicks As Long = 0
 
     Public Function AddClient(ByVal client As IClient) As Boolean
         If Not ClientsSet.Add(client) Then Return False
@@ -65,11 +67,14 @@ Friend Module WinformsApplicationIdleLoop
             For Each client As IClient In ClientsList.ToArray()
                 client.Update(CDbl(ticksElapsed) / CDbl(Stopwatch.Frequency))
             Next
-            If ticksElapsed < RenderPeriodTicks Then
-                Dim SleepPeriodTicks As Long = RenderPeriodTicks - ticksElapsed
-                Dim sleepPeriod As New TimeSpan(SleepPeriodTicks)
+            Dim ticksBeforeSleep As Long = Stopwatch.GetTimestamp
+            If ticksBeforeSleep < NextFlipTicks Then
+                Dim SleepPeriodTicks As Long = NextFlipTicks - ticksBeforeSleep
+                ' A TimeSpan counts 100 ns units, a Stopwatch tick is 1 / Frequency seconds.
+                Dim sleepPeriod As New TimeSpan(SleepPeriodTicks * TimeSpan.TicksPerSecond \ Stopwatch.Frequency)
                 Threading.Thread.Sleep(sleepPeriod)
             End If
+            NextFlipTicks = Math.Max(NextFlipTicks, ticksBeforeSleep) + RenderPeriodTicks
             For Each client As IClient In ClientsList.ToArray()
                 client.Flip()
             Next

@@ -105,7 +105,12 @@ Namespace SharpDX.DXGI
     End Structure
 
     Public Class Adapter1
+        Implements IDisposable
+
         Public ReadOnly Property Description1 As New AdapterDescription1() With {.Description = "Stand-in Direct3D 11 adapter (draws nothing)"}
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
     End Class
 
     ''' <summary>
@@ -114,7 +119,9 @@ Namespace SharpDX.DXGI
     Public Class Factory1
         Implements IDisposable
 
-        Public ReadOnly Property Adapters1 As Adapter1() = {New Adapter1()}
+        Public Function GetAdapter1(ByVal index As Integer) As Adapter1
+            Return New Adapter1()
+        End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
