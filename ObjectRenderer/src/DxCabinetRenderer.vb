@@ -643,7 +643,7 @@ Partial Public Class DxCabinetRenderer : Implements IDisposable
         Dim model = modelsList(modelIndex)
         Dim material As Material = materialsList(model.MaterialIndex)
         modelInstanceCount -= 1
-        Dim removedInstance = RemoveAtSlot(instanceIndex, model.instancesList, model.instancesListFreeIndices)
+        RemoveAtSlot(instanceIndex, model.instancesList, model.instancesListFreeIndices)
     End Sub
 
     Public Sub ClearAllMaterials()
@@ -818,7 +818,7 @@ Partial Public Class DxCabinetRenderer : Implements IDisposable
     Private Function DoesNeedFullQualityPass() As Boolean
         ' Elapsed seconds are the timestamp difference divided by Stopwatch.Frequency. With a
         ' frequency of 10,000,000 and a difference of 6,000,000 this is 0.6 s.
-        Return isFullQualityPassPending AndAlso ((CDbl(Stopwatch.GetTimestamp() - lastRedrawTime) / Stopwatch.Frequency) > FullQualityWaitDuration)
+        Return isFullQualityPassPending AndAlso ((Stopwatch.GetTimestamp() - lastRedrawTime) / Stopwatch.Frequency > FullQualityWaitDuration)
     End Function
 
     ''' <summary>

@@ -23,7 +23,7 @@ Public Module WinUtils
         Dim Process As Process = Nothing
         Dim OutputBuilder As New System.Text.StringBuilder
         Dim ErrorBuilder As New System.Text.StringBuilder
-        Dim CaptureErrorThread As System.Threading.Thread
+        Dim WaitForCompletionThread As System.Threading.Thread
 
         Try
             Process = Diagnostics.Process.Start(ProcessInfo)
@@ -41,8 +41,8 @@ Public Module WinUtils
             Process.BeginErrorReadLine()
 
             ' onCompletion runs on this worker thread, not on the caller's thread.
-            CaptureErrorThread = New Threading.Thread(Sub() WaitForProcessCompletion(Process, workingDirectory, logInfo, OutputBuilder, ErrorBuilder, onCompletion))
-            CaptureErrorThread.Start()
+            WaitForCompletionThread = New Threading.Thread(Sub() WaitForProcessCompletion(Process, workingDirectory, logInfo, OutputBuilder, ErrorBuilder, onCompletion))
+            WaitForCompletionThread.Start()
         Catch ex As Exception
             If (Process IsNot Nothing) Then Process.Close()
             Dim ErrorMsg As String = "Process generated for command '" + command + "' in working dir '" + workingDirectory + "' threw exception!" + Environment.NewLine
@@ -75,7 +75,7 @@ Public Module WinUtils
         ' ExitCode has to be read before Close releases the process.
         Dim ExitCode As Integer = process.ExitCode
         process.Close()
-        logInfo("Process exited with code " & CType(ExitCode, String) & ".")
+        logInfo("Process exited with code " & ExitCode & ".")
         ' Captured output is logged only for a non-zero exit code.
         If ExitCode <> 0 Then
             logInfo("Output Stream:" & Environment.NewLine & outputBuilder.ToString() & "Error Stream:" & Environment.NewLine & errorBuilder.ToString())

@@ -57,15 +57,13 @@ Friend Module WinformsApplicationIdleLoop
 
         ' IsIdle turns False once a window message is waiting, which hands control back to Windows
         ' Forms. Idle is raised again afterwards.
-        Dim QuitAction = Function() Not RenderLoop.IsIdle
-
-        Do Until QuitAction()
+        Do While RenderLoop.IsIdle
             Dim ticks As Long = Stopwatch.GetTimestamp
             Dim ticksElapsed As Long = ticks - LastRenderTicks
             LastRenderTicks = ticks
             ' ToArray takes a snapshot, so a callback can add or remove clients.
             For Each client As IClient In ClientsList.ToArray()
-                client.Update(CDbl(ticksElapsed) / CDbl(Stopwatch.Frequency))
+                client.Update(ticksElapsed / Stopwatch.Frequency)
             Next
             Dim ticksBeforeSleep As Long = Stopwatch.GetTimestamp
             If ticksBeforeSleep < NextFlipTicks Then
